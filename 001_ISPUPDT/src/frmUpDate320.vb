@@ -375,12 +375,12 @@ get_io_ng:
     End Function
     Private Sub AnalyzeLine(ByVal line As String, ByRef byteCount As Integer, ByRef data As String, ByRef currentAddress As UInt32)
         Try
-            ' The count field is reduced by 5 to get the data length. A count of &H15 (21) gives
-            ' 16 data bytes, read as 32 hex characters.
-            byteCount = Convert.ToUInt32(line.Substring(2, 2), 16) - 5
             ' Address width in hex digits is 4 for S1, 6 for S2, and 8 for any other type reaching
             ' here.
             Dim addressLen As Integer = If(line.StartsWith("S1"), 4, If(line.StartsWith("S2"), 6, 8))
+            ' The count field less the address bytes and the checksum byte is the data length. An
+            ' S3 count of &H15 (21) gives 16 data bytes, read as 32 hex characters.
+            byteCount = Convert.ToUInt32(line.Substring(2, 2), 16) - addressLen \ 2 - 1
             Dim startIndex_Data As Integer = 4 + addressLen
             data = line.Substring(startIndex_Data, byteCount * 2)
             currentAddress = Convert.ToUInt32(line.Substring(4, addressLen), 16)
@@ -808,6 +808,7 @@ get_io_ng:
                     Dim temp As String = files(i)
                     files(i) = files(j)
                     files(j) = temp
+                    tmp = ver2
                 End If
             Next
         Next
