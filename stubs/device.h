@@ -6,8 +6,9 @@
 
 /* The device's WinUSB interface class GUID, as the updater asks for it. */
 extern const unsigned char device_guid[16];
-/* The one device path that SetupAPI lists, and that CreateFile opens. */
+/* The one device path that SetupAPI lists, and the handle that CreateFile opens it as. */
 extern const char device_path[];
+#define DEVICE_HANDLE ((void *)0x1000)
 /* 1 while the device is plugged in: ISP_STUB_ABSENT unplugs it. */
 int device_present(void);
 /* A message written to the device's bulk OUT pipe. */

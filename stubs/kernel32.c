@@ -4,8 +4,6 @@
 #include <string.h>
 #include "device.h"
 
-#define DEVICE_HANDLE ((void *)0x1000)
-
 void *CreateFile(const char *name, int32_t access, int32_t share, void *security, int32_t disposition,
                  int32_t flags, void *template_file) {
     (void)access; (void)share; (void)security; (void)disposition; (void)flags; (void)template_file;

@@ -12,20 +12,17 @@ typedef struct {
     void *Reserved;
 } SP_DEVICE_INTERFACE_DATA;
 
-static unsigned char set_guid[16];
 static int device_info_set;
 
 void *SetupDiGetClassDevs(const unsigned char *guid, void *enumerator, void *parent, int32_t flags) {
-    (void)enumerator; (void)parent; (void)flags;
-    memcpy(set_guid, guid, 16);
+    (void)guid; (void)enumerator; (void)parent; (void)flags;
     return &device_info_set;
 }
 
 int SetupDiEnumDeviceInterfaces(void *set, void *info, const unsigned char *guid, int32_t index,
                                 SP_DEVICE_INTERFACE_DATA *data) {
     (void)info;
-    if (set != &device_info_set || index != 0 || !device_present() || memcmp(guid, device_guid, 16) != 0
-        || memcmp(set_guid, device_guid, 16) != 0)
+    if (set != &device_info_set || index != 0 || !device_present() || memcmp(guid, device_guid, 16) != 0)
         return 0;
     memcpy(data->InterfaceClassGuid, device_guid, 16);
     data->Flags = 1; /* SPINT_ACTIVE */

@@ -4,7 +4,6 @@
 #include <stdint.h>
 #include "device.h"
 
-#define DEVICE_HANDLE ((void *)0x1000)
 #define PIPE_IN 0x81
 #define PIPE_OUT 0x02
 
