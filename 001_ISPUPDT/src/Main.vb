@@ -32,6 +32,7 @@ Public Class Main
 
             If Not mutexAcquired Then
                 MsgBox("Already Program Running    ", 0 + 0 + 0, "ERROR")
+                Return
             End If
 
             Application.EnableVisualStyles()

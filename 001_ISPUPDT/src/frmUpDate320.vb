@@ -108,7 +108,7 @@ Friend Class frmUpDate320
 
     Private Function getVersetDLL() As Boolean
         Dim ret As Boolean = False
-        Dim RevNum As Integer
+        Dim RevNum As UInt32
 
         If GetISPVER_REV(1) <> 0 Then
             Return ret
@@ -784,7 +784,7 @@ get_io_ng:
     Private Function getFilenameFirm() As engetFilenameFirmRes
         Dim rtn As engetFilenameFirmRes = engetFilenameFirmRes.UNKNOWN_ERR
         Dim filter As String = ""
-        Dim curRev As Integer
+        Dim curRev As UInt32
         If KOnly = True Then
             filter = "REVB*.rpd"
         Else
@@ -896,11 +896,12 @@ get_io_ng:
         txbuf(3) = ((flen_fpga And &HFF00) / 256) And &HFF
         txbuf(4) = flen_fpga Mod 256
         retw = UsbOut(txbuf, 5)
-        If retw <> 0 Then GoTo get_io_main_ng
+        If retw <> 0 Then ret = 1 : GoTo get_io_main_ng
         retw = UsbIn(rxbuf, 4)
-        If retw <> 0 Then GoTo get_io_main_ng
+        If retw <> 0 Then ret = 1 : GoTo get_io_main_ng
 
         If (rxbuf(0) = &H16) Then '/*0x16*/
+            ret = 1
             GoTo get_io_main_ng
         End If
         If (rxbuf(0) <> &H6) Then
@@ -964,6 +965,7 @@ get_io_ng:
 
                 retw = UsbIn(rxbuf, 4)
                 If retw <> 0 Then
+                    ret = 1
                     GoTo get_io_main_ng
                 End If
 
@@ -1091,6 +1093,7 @@ get_io_ng:
                 txbuf(0) = &H6
                 retw = UsbOut(txbuf, 4)
                 If retw <> 0 Then
+                    ret = 1
                     GoTo get_io_main_ng
                 End If
             Else

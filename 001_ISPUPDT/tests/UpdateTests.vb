@@ -42,6 +42,12 @@ Public Class UpdateTests
             Assert.Equal("Versions of the device and of the update files. OK starts the update." & vbLf &
                          "Version: Ver1.00" & vbCrLf & "Revision: 0000B100" & vbCrLf & "MOT: isp1A00.mot" & vbCrLf & "RPD: REVB8000.rpd", w.Seen(1))
             Assert.Null(w.DeviceFile("firmware.bin"))
+
+            ' A revision from 80000000 up does not fit a signed Integer.
+            Environment.SetEnvironmentVariable("ISP_STUB_REVISION", "8000B100")
+            w.Form.version_ch.PerformClick()
+            Assert.StartsWith("REV:8000B100", w.Form.ispNowRev.Text)
+            Assert.Contains("Revision: 8000B100", w.Seen(2))
         End Using
     End Sub
 
@@ -84,6 +90,14 @@ Public Class UpdateTests
             Environment.SetEnvironmentVariable("ISP_STUB_ABSENT", "1")
             w.Form.btnStartUpdate.PerformClick()
             Assert.Equal({"Taget Not Found", "Target not found."}, w.Seen)
+        End Using
+        Using w As New UpdaterWindow()
+            ' Unplugged after the confirmation: the firmware length command fails.
+            w.AddFile("isp1A00.mot", S3Mot(&H2000, Software))
+            w.AddFile("REVB8100.rpd", Rpd)
+            w.UnplugOnConfirm = True
+            w.Form.btnStartUpdate.PerformClick()
+            Assert.Equal({"Write Error!"}, w.Seen.Skip(1))
         End Using
         Using w As New UpdaterWindow()
             w.AddFile("REVB8100.rpd", Rpd)

@@ -16,12 +16,15 @@ Friend Class UpdaterWindow
     ''' <summary>Texts of the dialogs seen, in order.</summary>
     Public ReadOnly Seen As New List(Of String)
     Public ConfirmAnswer As DialogResult = DialogResult.OK
+    ''' <summary>Unplugs the stand-in device when the confirmation is answered.</summary>
+    Public UnplugOnConfirm As Boolean
     Private WithEvents Answerer As New Timer With {.Interval = 20}
 
     Public Sub New()
         Directory.CreateDirectory(Device)
         Environment.SetEnvironmentVariable("ISP_STUB_OUT", Device)
         Environment.SetEnvironmentVariable("ISP_STUB_ABSENT", Nothing)
+        Environment.SetEnvironmentVariable("ISP_STUB_REVISION", Nothing)
         PathLocal320 = Firm320
         Answerer.Start()
         Form.Show()
@@ -59,6 +62,7 @@ Friend Class UpdaterWindow
                 Case "frmConfirm"
                     Seen.Add(dialog.Controls("lblMessage").Text & vbLf & dialog.Controls("lblFiles").Text)
                     dialog.DialogResult = ConfirmAnswer
+                    If UnplugOnConfirm Then Environment.SetEnvironmentVariable("ISP_STUB_ABSENT", "1")
                 Case "frmPassWord"
                     Seen.Add("password")
                     dialog.Controls("txtPassWord").Text = "guess"

@@ -1,4 +1,34 @@
+Imports System.Threading
+
 Public Class WindowTests
+    <Fact>
+    Public Sub SecondCopyStopsAtItsMessage()
+        Dim held As New ManualResetEvent(False), done As New ManualResetEvent(False)
+        Dim holder As New Thread(Sub()
+                                     Using other As New Mutex(True, "IspUpdater")
+                                         held.Set()
+                                         done.WaitOne()
+                                         other.ReleaseMutex()
+                                     End Using
+                                 End Sub)
+        holder.Start()
+        held.WaitOne()
+        Dim seen As New List(Of String)
+        Using answerer As New Windows.Forms.Timer With {.Interval = 20}
+            AddHandler answerer.Tick, Sub()
+                                          For Each shown As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible).ToArray()
+                                              seen.Add(shown.Text)
+                                              shown.Close()
+                                          Next
+                                      End Sub
+            answerer.Start()
+            ISPUPDT.Main.Main()
+        End Using
+        done.Set()
+        holder.Join()
+        Assert.Equal({"ERROR"}, seen)
+    End Sub
+
     <Fact>
     Public Sub WindowOpensAndLoadRuns()
         Using w As New UpdaterWindow()

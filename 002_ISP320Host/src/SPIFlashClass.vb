@@ -81,8 +81,9 @@ Public Class SPIFlashClass : Implements IConfig
         For Each minus As String In PageMinusList
             PageNumberList.Remove(minus)
         Next
+        PageNumberList.AddRange(PageMinusNumberList)
 
-        ' Each remaining string is converted to Integer implicitly.
+        ' Each single page and range end is converted to Integer implicitly.
         For Each numChk As Integer In PageNumberList
             If numChk > max Then
                 Return "0"

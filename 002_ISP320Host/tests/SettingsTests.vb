@@ -133,7 +133,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub GetPageNumber()
         Assert.Equal("1,3-5", SPIFlashClass.GetPageNumber("1,3-5", 5))
-        For Each bad In New String() {"", ",1", "1-", "1,,2", "1-,2", "5-3", "3-3", "1-2-3", "1,6", "1a"}
+        For Each bad In New String() {"", ",1", "1-", "1,,2", "1-,2", "5-3", "3-3", "1-2-3", "1,6", "2-6", "1a"}
             Assert.Equal("0", SPIFlashClass.GetPageNumber(bad, 5))
         Next
     End Sub
