@@ -43,7 +43,7 @@ Public Class UpdateTests
                          "Version: Ver1.00" & vbCrLf & "Revision: 0000B100" & vbCrLf & "MOT: isp1A00.mot" & vbCrLf & "RPD: REVB8000.rpd", w.Seen(1))
             Assert.Null(w.DeviceFile("firmware.bin"))
 
-            ' A revision from 80000000 up does not fit a signed Integer.
+            ' A revision whose first hex digit is 8 or above.
             Environment.SetEnvironmentVariable("ISP_STUB_REVISION", "8000B100")
             w.Form.version_ch.PerformClick()
             Assert.StartsWith("REV:8000B100", w.Form.ispNowRev.Text)
