@@ -31,7 +31,7 @@ Public Class Main
             End Try
 
             If Not mutexAcquired Then
-                MsgBox("Already Program Running    ", 0 + 0 + 0, "ERROR")
+                MsgBox("Already Program Running    ", MsgBoxStyle.OkOnly, "ERROR")
                 Return
             End If
 

@@ -478,8 +478,8 @@ get_io_ng:
 
         ' Byte 2 is the reply type (UpdaterResType). Anything other than Ack returns byte 3 as the
         ' error code, expected among the &HE1 to &HE8 values of FieldType.
-        If rxbuf(2) <> 0 Then
-            Return CType(rxbuf(3), FieldType)
+        If rxbuf(UpdaterResIndex.ResType) <> UpdaterResType.Ack Then
+            Return CType(rxbuf(UpdaterResIndex.Field), FieldType)
         End If
         Return FieldType.NO_ERR
     End Function
@@ -496,8 +496,8 @@ get_io_ng:
         ' Seeding byte 2 with ReqReSend makes the loop run at least once. The loop reads
         ' UpdateRxBuff rather than rxbuf, so resend requests are seen because every caller passes
         ' UpdateRxBuff. A reply asking for a resend repeats the same frame with no limit.
-        UpdateRxBuff(2) = UpdaterResType.ReqReSend
-        While UpdateRxBuff(2) = UpdaterResType.ReqReSend
+        UpdateRxBuff(UpdaterResIndex.ResType) = UpdaterResType.ReqReSend
+        While UpdateRxBuff(UpdaterResIndex.ResType) = UpdaterResType.ReqReSend
             Dim result As Integer = SendReceiveResCore(txbuf, txlen, rxbuf, rxlen)
             If result <> 0 Then
                 Return result
@@ -519,26 +519,26 @@ get_io_ng:
         '---------------------------------------------------------------------------
         ' Send Command
         '---------------------------------------------------------------------------
-        UpdateTxBuff(0) = UpdaterCmd.REC_TYPE_START
-        UpdateTxBuff(1) = data_len
-        UpdateTxBuff(2) = &H0
-        UpdateTxBuff(3) = &H0
+        UpdateTxBuff(UpdaterMsgIndex.RecType) = UpdaterCmd.REC_TYPE_START
+        UpdateTxBuff(UpdaterMsgIndex.RecLen) = data_len
+        UpdateTxBuff(UpdaterMsgIndex.DevType) = &H0
+        UpdateTxBuff(UpdaterMsgIndex.Reserve0) = &H0
 
         'Set StartAddress(big endian)
         Dim t(3) As Byte
         t = BitConverter.GetBytes(src.StartAdr).Reverse().ToArray()
-        Array.Copy(t, 0, UpdateTxBuff, 4, 4)
+        Array.Copy(t, 0, UpdateTxBuff, UpdaterMsgIndex.AddrStart, 4)
 
         'Set EndAddress(big endian)
         Dim endAdr As UInt32 = src.StartAdr + src.Bin.Count - 1
         Dim u(3) As Byte
         u = BitConverter.GetBytes(endAdr).Reverse().ToArray()
-        Array.Copy(u, 0, UpdateTxBuff, 8, 4)
+        Array.Copy(u, 0, UpdateTxBuff, UpdaterMsgIndex.AddrEnd, 4)
 
-        UpdateTxBuff(12) = &H0
+        UpdateTxBuff(UpdaterMsgIndex.Reserve1) = &H0
         ' The checksum covers the first data_len (12) bytes, so byte 12 lies outside it. The frame
         ' sent is data_len + 2 = 14 bytes.
-        UpdateTxBuff(13) = UpdaterMsgCheckSum(UpdateTxBuff, data_len)
+        UpdateTxBuff(UpdaterMsgIndex.StartSum) = UpdaterMsgCheckSum(UpdateTxBuff, data_len)
 
         Dim ret As FieldType = SendMsgReceiveReply(UpdateTxBuff, data_len + 2, UpdateRxBuff, 5)
         If ret <> FieldType.NO_ERR Then
@@ -551,14 +551,14 @@ get_io_ng:
         '---------------------------------------------------------------------------
         ' Send Command
         '---------------------------------------------------------------------------
-        UpdateTxBuff(0) = UpdaterCmd.REC_TYPE_DATA
+        UpdateTxBuff(UpdaterMsgIndex.RecType) = UpdaterCmd.REC_TYPE_DATA
         ' len + 5 is stored in a Byte, so len must stay at most 250. The caller passes at most 57.
-        UpdateTxBuff(1) = len + 5 'byte length(start rec : 12byte / data record : len(max58byte) )
+        UpdateTxBuff(UpdaterMsgIndex.RecLen) = len + 5 'byte length(start rec : 12byte / data record : len(max58byte) )
 
         'Set offset address(big endian)
         Dim t(3) As Byte
         t = BitConverter.GetBytes(CUInt(src.StartAdr + index)).Reverse().ToArray()
-        Array.Copy(t, 0, UpdateTxBuff, 2, 4)
+        Array.Copy(t, 0, UpdateTxBuff, UpdaterMsgIndex.LoadAddr, 4)
 
         'Set data
         Array.Copy(src.Bin, index, UpdateTxBuff, 6, len)
@@ -578,12 +578,12 @@ get_io_ng:
         '---------------------------------------------------------------------------
         ' Send Command
         '---------------------------------------------------------------------------
-        UpdateTxBuff(0) = UpdaterCmd.REC_TYPE_END
+        UpdateTxBuff(UpdaterMsgIndex.RecType) = UpdaterCmd.REC_TYPE_END
         Dim data_len As Byte = 2 'byte length(start rec : 12byte / data record : len(max58byte) )
-        UpdateTxBuff(1) = data_len
+        UpdateTxBuff(UpdaterMsgIndex.RecLen) = data_len
         UpdateTxBuff(2) = &H0
         ' The checksum covers bytes 0 and 1, and the whole frame is 4 bytes.
-        UpdateTxBuff(3) = UpdaterMsgCheckSum(UpdateTxBuff, data_len)
+        UpdateTxBuff(UpdaterMsgIndex.EndSum) = UpdaterMsgCheckSum(UpdateTxBuff, data_len)
 
         Dim ret As FieldType = SendMsgReceiveReply(UpdateTxBuff, data_len + 2, UpdateRxBuff, 5)
         If ret <> FieldType.NO_ERR Then
@@ -605,7 +605,7 @@ get_io_ng:
         Try
             ' Prepare data to send
             adrs = 00000
-            txbuf(0) = &H55
+            txbuf(0) = cmd_StartUpdate
             txbuf(1) = (adrs And &HFF000000) \ &H1000000
             txbuf(2) = (adrs And &HFF0000) \ 65536
             txbuf(3) = (adrs And &HFF00) \ 256
@@ -624,14 +624,14 @@ get_io_ng:
             rxbuf(3) = &H0
 
             rtn = SetPipeTimeout_WinUSB(USB_Device(current_Target).USB_DevInfo, USB_Device(current_Target).USB_DevInfo.cmd_InPipe, 2000)
-            rtn = Usb_RxBulk_WinUSB(USB_Device(current_Target).USB_DevInfo, USB_Device(current_Target).USB_DevInfo.cmd_InPipe, rxbuf, 4, rxCount)
+            rtn = Usb_RxBulk_WinUSB(USB_Device(current_Target).USB_DevInfo, USB_Device(current_Target).USB_DevInfo.cmd_InPipe, rxbuf, RESLEN, rxCount)
             rtn = SetPipeTimeout_WinUSB(USB_Device(current_Target).USB_DevInfo, USB_Device(current_Target).USB_DevInfo.cmd_InPipe, 0)
 
             If UsbOut(txbuf, 5) <> 0 Then
                 Return -1
             End If
 
-            If UsbIn(rxbuf, 4) <> 0 Then
+            If UsbIn(rxbuf, RESLEN) <> 0 Then
                 Return -2
             End If
 
@@ -890,14 +890,14 @@ get_io_ng:
         ' Command &H58 carries the firmware length as four bytes, most significant first, so a
         ' length of &H012345 is sent as 00 01 23 45. The device must answer &H06 before any data
         ' is sent.
-        txbuf(0) = &H58
+        txbuf(0) = cmd_StartFpgaUpdate
         txbuf(1) = (flen_fpga And &HFF000000UL) / &H1000000
         txbuf(2) = (flen_fpga And &HFF0000) / 65536
         txbuf(3) = ((flen_fpga And &HFF00) / 256) And &HFF
         txbuf(4) = flen_fpga Mod 256
         retw = UsbOut(txbuf, 5)
         If retw <> 0 Then ret = 1 : GoTo get_io_main_ng
-        retw = UsbIn(rxbuf, 4)
+        retw = UsbIn(rxbuf, RESLEN)
         If retw <> 0 Then ret = 1 : GoTo get_io_main_ng
 
         If (rxbuf(0) = &H16) Then '/*0x16*/
@@ -941,7 +941,7 @@ get_io_ng:
             ' byte must be &H06. A 200-byte file is sent as 64, 64, 64 and 8.
             If (filelen = &H40) Or (cnt_s >= flen_fpga) Then
                 '/* for control by receiving bootup */
-                txbuf2(0) = &H60
+                txbuf2(0) = cmd_Data
                 txbuf2(1) = 0
                 txbuf2(2) = 0
                 txbuf2(3) = filelen
@@ -963,7 +963,7 @@ get_io_ng:
                 psum = psum + 1
                 cnt = 0
 
-                retw = UsbIn(rxbuf, 4)
+                retw = UsbIn(rxbuf, RESLEN)
                 If retw <> 0 Then
                     ret = 1
                     GoTo get_io_main_ng
@@ -993,7 +993,7 @@ get_io_ng:
         ' The byte total is negated and kept to 16 bits, and only its low byte is sent. A byte sum
         ' of &H0123 gives &HFEDD, so &HDD goes out in txbuf(1).
         psum = sum_cal
-        txbuf(0) = &HE0
+        txbuf(0) = cmd_End
         txbuf(1) = (psum And &HFF)
         txbuf(2) = 0
         txbuf(3) = 0
@@ -1003,7 +1003,7 @@ get_io_ng:
             ret = 1
             GoTo get_io_main_ng
         End If
-        retw = UsbIn(rxbuf, 4)
+        retw = UsbIn(rxbuf, RESLEN)
         If retw <> 0 Then
             ret = 1
             GoTo get_io_main_ng
@@ -1025,7 +1025,7 @@ get_io_ng:
         '/***********************************************************************************/
         '//                        Verify M95010
         '/***********************************************************************************/
-        txbuf(0) = &H57
+        txbuf(0) = cmd_StartFpgaVerify
         txbuf(1) = (flen_fpga And &HFF000000UL) / &H1000000
         txbuf(2) = (flen_fpga And &HFF0000) / 65536
         txbuf(3) = ((flen_fpga And &HFF00) / 256) And &HFF
@@ -1036,7 +1036,7 @@ get_io_ng:
             GoTo get_io_main_ng
         End If
 
-        retw = UsbIn(rxbuf, 4)
+        retw = UsbIn(rxbuf, RESLEN)
         If retw <> 0 Then
             ret = 1
             GoTo get_io_main_ng
@@ -1097,7 +1097,7 @@ get_io_ng:
                     GoTo get_io_main_ng
                 End If
             Else
-                txbuf(0) = &HD0
+                txbuf(0) = cmd_Abort
                 ret = 1
                 retw = UsbOut(txbuf, 4)
                 Exit While
@@ -1171,7 +1171,7 @@ get_io_main_ng_nomsg:
 
         End If
 
-        txbuf(0) = &HEE
+        txbuf(0) = cmd_GetVersion
         txbuf(1) = &H0
         txbuf(2) = &H0
         txbuf(3) = &H0
