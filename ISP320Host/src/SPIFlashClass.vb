@@ -328,7 +328,7 @@ Public Class SPIFlashClass : Implements IConfig
                 ' example, "0011223344556677" gives 00 11 22 33 44 55 66 77.
                 If gbID IsNot Nothing Then
                     '文字列 前の‘&H’をチェック
-                    Dim strID As String = CStr(value & "                ").Substring(0, 16)
+                    Dim strID As String = (value & "                ").Substring(0, 16)
                     Dim Cnt As Integer
                     For Cnt = 0 To 7
                         If IsNumeric("&H" & strID.Substring(Cnt * 2, 2)) = False Then
@@ -355,7 +355,7 @@ Public Class SPIFlashClass : Implements IConfig
             Set(value As String)
                 If gbID IsNot Nothing Then
                     '文字列 前の‘&H’をチェック
-                    Dim strID As String = CStr(value & "                ").Substring(0, 16)
+                    Dim strID As String = (value & "                ").Substring(0, 16)
                     Dim Cnt As Integer
                     For Cnt = 0 To 7
                         If IsNumeric("&H" & strID.Substring(Cnt * 2, 2)) = False Then
@@ -378,11 +378,10 @@ Public Class SPIFlashClass : Implements IConfig
         Public Property NVLB As String
             Get
                 Dim buff As String = System.Text.Encoding.UTF8.GetString(_NVLB)
-                Dim value As String = CStr(buff).Replace(" ", "")
-                Return value
+                Return buff.Replace(" ", "")
             End Get
             Set(value As String)
-                Dim buff As String = CStr(value & "                ").Substring(0, 16)
+                Dim buff As String = (value & "                ").Substring(0, 16)
                 Me._NVLB = System.Text.Encoding.UTF8.GetBytes(buff)
             End Set
         End Property

@@ -67,11 +67,11 @@ Public Class Main
 
             ' VB array bounds are inclusive, so this allocates &H100000 + 1 = 1048577 bytes.
             ReDim MOTdat(&H100000)
-            Dim appDataStruct As frmUpDate320
-            appDataStruct = New frmUpDate320
+            Dim mainForm As frmUpDate320
+            mainForm = New frmUpDate320
             ' Run blocks until the form closes. Dispose runs only after that.
-            Application.Run(appDataStruct)
-            appDataStruct.Dispose()
+            Application.Run(mainForm)
+            mainForm.Dispose()
 
         Catch e As Exception
             MsgBox(e.Message)

@@ -301,8 +301,7 @@ get_io_ng:
         ' Subfolders are searched too. An empty result returns False and leaves filename
         ' unchanged.
         files = Directory.GetFiles(PathLocal320, filter, SearchOption.AllDirectories)
-        Dim l As Integer = files.Length
-        If l < 1 Then
+        If files.Length < 1 Then
             Return False
         End If
         filename = files(LatestFileIndex(files))
@@ -393,8 +392,7 @@ get_io_ng:
             ' Two hex digits make one byte. An odd-length or non-hex string throws, and the
             ' exception reaches the caller.
             For startIndex As Integer = 0 To data.Length - 1 Step 2
-                Dim a As Byte = Convert.ToByte(data.Substring(startIndex, 2), 16)
-                dstBin.Add(a)
+                dstBin.Add(Convert.ToByte(data.Substring(startIndex, 2), 16))
             Next
         Catch ex As Exception
             Throw ex
@@ -424,13 +422,12 @@ get_io_ng:
     '*******************************************************************************/
     Private Function MotToBinArray(ByVal filename As String, ByRef dst As UpdateSoftData) As Boolean
         Try
-            Dim fn As String = filename
             Dim dstBin As New List(Of Byte)
             Dim currentAdr As UInt32 = 0
             Dim isFirst As Boolean = True
             ' Only S1, S2 and S3 data records are used. Header, count and termination lines are
             ' skipped.
-            For Each line As String In System.IO.File.ReadLines(fn, Encoding.UTF8)
+            For Each line As String In System.IO.File.ReadLines(filename, Encoding.UTF8)
                 If line.StartsWith("S1") = False AndAlso line.StartsWith("S2") = False _
                     AndAlso line.StartsWith("S3") = False Then
                     Continue For
@@ -708,7 +705,7 @@ get_io_ng:
             ' window responsive meanwhile.
             While engRes <> 0
                 Try
-                    Dim openRes As Integer = OpenAnyHandles_WinUSB(tmp)
+                    OpenAnyHandles_WinUSB(tmp)
                     engRes = StartRecord(src, UpdateRxBuff)
                 Catch e As Exception
                 End Try
@@ -793,8 +790,7 @@ get_io_ng:
         End If
         Dim files As String()
         files = Directory.GetFiles(PathLocal320, filter, SearchOption.AllDirectories)
-        Dim l As Integer = files.Length
-        If l < 1 Then
+        If files.Length < 1 Then
             Return engetFilenameFirmRes.NO_RDP_FILE
         End If
         ' This exchange sort orders the files by descending hex value, so files(0) holds the
