@@ -10,8 +10,8 @@ Friend Class frmConfirm
     Private ReadOnly KOnly As Boolean
     Private lblMessage As New Label()
     Private lblFiles As New Label()
-    Private WithEvents btnOK As New Button()
-    Private WithEvents btnCancel As New Button()
+    Private btnOK As New Button()
+    Private btnCancel As New Button()
 
     ''' <summary>
     ''' ConfirmUpgrade asks before writing. ShowVer says that it shows the versions.

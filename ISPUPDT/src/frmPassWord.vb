@@ -7,7 +7,7 @@ Friend Class frmPassWord
 
     Private txtPassWord As New TextBox()
     Private WithEvents btnOK As New Button()
-    Private WithEvents btnCancel As New Button()
+    Private btnCancel As New Button()
 
     Public Sub New()
         txtPassWord.Name = "txtPassWord"
